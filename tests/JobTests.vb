@@ -36,6 +36,38 @@ Public Class JobTests
     End Sub
 
     <Fact>
+    Public Sub MainWindowPickerListsAccountsAndChoosesOne()
+        AccountStore.SaveAccounts(New List(Of SavedAccount) From {
+            New SavedAccount() With {.Description = "Main", .Login = "hero01", .Password = "p1"},
+            New SavedAccount() With {.Login = "alt02", .Password = "p2"}})
+        Using l_f As New frmMain()
+            l_f.Show()
+            Dim l_picker = l_f.Controls.OfType(Of GoldPicker)().Single()
+            Assert.Equal("Оберіть акаунт", l_picker.Text)
+            GetType(Control).GetMethod("OnClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(l_picker, {EventArgs.Empty})
+            Dim l_items = l_picker.Menu.Items
+            Assert.Equal({"Main (hero01)", "alt02", "", "Керувати акаунтами…"}, l_items.Cast(Of ToolStripItem)().Select(Function(i) i.Text))
+            Assert.IsType(Of ToolStripSeparator)(l_items(2))
+            Assert.Equal("manage", l_items(3).Tag)
+            l_items(0).PerformClick()
+            Assert.Equal("Main (hero01)", l_picker.Text)
+
+            ' After the accounts dialog closes, the chosen account is looked up again by login.
+            Dim l_closer As New Timer() With {.Interval = 300}
+            AddHandler l_closer.Tick, Sub(a0, a1) Application.OpenForms.OfType(Of frmAccounts)().FirstOrDefault()?.Close()
+            l_closer.Start()
+            AccountStore.SaveAccounts(New List(Of SavedAccount) From {New SavedAccount() With {.Description = "Edited", .Login = "HERO01", .Password = "p1"}})
+            l_items(3).PerformClick()
+            Assert.Equal("Edited (HERO01)", l_picker.Text)
+            AccountStore.SaveAccounts(New List(Of SavedAccount)())
+            l_items(3).PerformClick()
+            Assert.Equal("Оберіть акаунт", l_picker.Text)
+            l_closer.Dispose()
+            l_picker.Menu.Close()
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub AutoLoginGivesUpOnAGameThatExitedWithNoSuccessor()
         Dim l_p = Process.Start(New ProcessStartInfo("true") With {.UseShellExecute = False})
         l_p.WaitForExit()
