@@ -22,7 +22,7 @@ Public Class frmMain
         Font = New Font("Segoe UI", 9.0F)
 
         picker.SetBounds(14, 14, 272, 30)
-        picker.Text = "Оберіть акаунт"
+        Choose(Nothing)
         AddHandler picker.Click, AddressOf FillMenu
         Controls.Add(picker)
 
