@@ -64,7 +64,7 @@ Partial Public Class frmAccounts
 
         Dim l_ok = AddButton("Готово", 316, 364, 100)
         ' Close runs OnFormClosing, which saves.
-        AddHandler l_ok.Click, Sub(a0, a1) Close()
+        AddHandler l_ok.Click, Sub() Close()
 
         Dim l_note = AddLabel("Паролі зберігаються зашифрованими лише на цьому комп'ютері.", 14, 396, False)
         l_note.ForeColor = Color.FromArgb(163, 150, 121)

@@ -45,7 +45,7 @@ Public Class frmMain
     Private Sub FillMenu(ByVal sender As Object, ByVal e As EventArgs)
         picker.Menu.Items.Clear()
         For Each l_acc In AccountStore.LoadAccounts()
-            picker.Menu.Items.Add(New ToolStripMenuItem(l_acc.ToString(), Nothing, Sub(a0, a1) Choose(l_acc)))
+            picker.Menu.Items.Add(New ToolStripMenuItem(l_acc.ToString(), Nothing, Sub() Choose(l_acc)))
         Next
         picker.Menu.Items.Add(New ToolStripSeparator())
         picker.Menu.Items.Add(New ToolStripMenuItem("Керувати акаунтами…", Nothing, AddressOf Manage) With {.Tag = "manage"})

@@ -54,7 +54,7 @@ Public Class JobTests
 
             ' After the accounts dialog closes, the chosen account is looked up again by login.
             Dim l_closer As New Timer() With {.Interval = 300}
-            AddHandler l_closer.Tick, Sub(a0, a1) Application.OpenForms.OfType(Of frmAccounts)().FirstOrDefault()?.Close()
+            AddHandler l_closer.Tick, Sub() Application.OpenForms.OfType(Of frmAccounts)().FirstOrDefault()?.Close()
             l_closer.Start()
             AccountStore.SaveAccounts(New List(Of SavedAccount) From {New SavedAccount() With {.Description = "Edited", .Login = "HERO01", .Password = "p1"}})
             l_items(3).PerformClick()
