@@ -79,7 +79,7 @@ Public Module AutoLogin
         Dim l_input As New KINPUT
         l_input.type = INPUT_KEYBOARD
         l_input.u.ki = ki
-        SendInput(INPUT_KEYBOARD, {l_input}, Marshal.SizeOf(GetType(KINPUT)))
+        SendInput(1, {l_input}, Marshal.SizeOf(GetType(KINPUT)))
     End Sub
 
     ''' <summary>
