@@ -36,8 +36,8 @@ Partial Public Class GoldPicker
         Using l_pen As New Pen(If(hover, cGold, cFrame))
             l_g.DrawRectangle(l_pen, l_r)
         End Using
-        Using l_pen2 As New Pen(Color.FromArgb(10, 8, 6))
-            l_g.DrawRectangle(l_pen2, 1, 1, Width - 3, Height - 3)
+        Using l_innerPen As New Pen(Color.FromArgb(10, 8, 6))
+            l_g.DrawRectangle(l_innerPen, 1, 1, Width - 3, Height - 3)
         End Using
 
         ' Text stops 28 px short of the right edge to clear the arrow zone. With Width 200, text
@@ -46,8 +46,8 @@ Partial Public Class GoldPicker
         TextRenderer.DrawText(l_g, Text, Font, New Rectangle(10, 0, Width - 38, Height), If(hover, cGoldLight, cGold), TextFormatFlags.VerticalCenter Or TextFormatFlags.EndEllipsis Or TextFormatFlags.NoPrefix)
 
         Dim l_sep As Integer = Width - 24
-        Using l_pen3 As New Pen(Color.FromArgb(80, 64, 40))
-            l_g.DrawLine(l_pen3, l_sep, 5, l_sep, Height - 6)
+        Using l_sepPen As New Pen(Color.FromArgb(80, 64, 40))
+            l_g.DrawLine(l_sepPen, l_sep, 5, l_sep, Height - 6)
         End Using
 
         ' This is set after the straight lines so only the triangle is anti-aliased. Each paint
